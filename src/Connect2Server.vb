@@ -160,7 +160,7 @@ Class Connect2Server
 			End If
 			Dim days As Double
 			For i As Integer = 1 To lines.Length - 1
-				Dim parts() As String = lines(i).Split("|", StringSplitOptions.None)
+				Dim parts() As String = lines(i).Split(New String() {"|"}, StringSplitOptions.None)
 				code = parts(0)
 				days = Double.Parse(parts(1))
 				starter_licenses.Add(days, code, Nothing, Nothing)

@@ -346,7 +346,7 @@ Class LicenseManagerApp
 				Dim maxmytest As Double = -1
 				Dim LastmaxmyLicenseManagerApp As LicenseManagerApp = Nothing
 				For Each lma In Me.AssocLicense.mOptions.AssocLicenseManagerApp
-					Dim mytest = MatchTexts(lma.Name, Me.AssocLicense.mOptions.ProductName, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
+					Dim mytest = CommonStrings.MatchTexts(lma.Name, Me.AssocLicense.mOptions.ProductName, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
 					If mytest > maxmytest Then
 						maxmytest = mytest
 						LastmaxmyLicenseManagerApp = lma
@@ -398,7 +398,7 @@ Class LicenseManagerApp
 
         For Each lma In mCollection
             For Each instApp In InstalledApp.mCollection
-                Dim mytest = MatchTexts(lma.Name, instApp.Name, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
+                Dim mytest = CommonStrings.MatchTexts(lma.Name, instApp.Name, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
                 If mytest >= 80 Then
                     ok.Add(New Object() {mytest, lma, instApp})
                 End If

@@ -41,7 +41,7 @@ Public Structure LicenseOptions
     Public ProductName As String
     Public ProductVersion As Version
     Public SpecialKey As String
-    Public TrialMode As Global.License.TrialMode
+    Public TrialMode As Global.AlviRio.License.TrialMode
     Public TrialMode_UseLocalMachineRegKey As Boolean
     Public AlternativeMessage1 As String
     Public AlternativeMessage2 As String
@@ -49,10 +49,10 @@ Public Structure LicenseOptions
     Private mTrialLimit As Integer
     Public Property TrialLimit As Integer
         Get
-            ' A value of 0 means unset. The default is 700 for runtimesNumber mode and 30 for
+            ' A value of 0 means unset. The default is 700 for ModelSpaceCount mode and 30 for
             ' every other mode.
             If mTrialLimit = 0 Then
-                If TrialMode = Global.License.TrialMode.runtimesNumber Then
+                If TrialMode = Global.AlviRio.License.TrialMode.ModelSpaceCount Then
                     mTrialLimit = 700
                 Else
                     mTrialLimit = 30

@@ -131,7 +131,7 @@ Partial Class frmActivateApps
         lbLogo.Name = "lbLogo"
         lbLogo.Size = New Drawing.Size(707, 55)
         lbLogo.TabIndex = 12
-        lbLogo.Text = "JTB World" & vbCrLf & "https://alvirio.example" & vbCrLf & "info@alvirio.example"
+        lbLogo.Text = "FENROTOR World" & vbCrLf & "https://alvirio.example" & vbCrLf & "info@alvirio.example"
         lbLogo.UseCompatibleTextRendering = True
         ' 
         ' picLogo
