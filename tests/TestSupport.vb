@@ -1,0 +1,89 @@
+' Modal windows share one message loop, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Vendor descriptors with their own password and registry path, the licence's registry values,
+''' and a driver for the modal windows the library opens.
+''' </summary>
+Friend Module TestSupport
+    Friend Function NewVendor(Optional ByVal extraLines As String = "") As String
+        Dim id = Guid.NewGuid.ToString("N")
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "alvirio-" & id)
+        IO.Directory.CreateDirectory(folder)
+        Dim path = IO.Path.Combine(folder, "License_MY.txt")
+        IO.File.WriteAllText(path, "Password=pass-" & id & vbCrLf & "Name=Test Vendor" & vbCrLf &
+                             "Email=sales@vendor.test" & vbCrLf & "RegistryPath=Software\AlviRioTests\" & id & vbCrLf & extraLines)
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' Loads a new vendor and returns its password.
+    ''' </summary>
+    Friend Function LoadNewVendor(Optional ByVal extraLines As String = "") As String
+        Dim path = NewVendor(extraLines)
+        Assert.True(License.Load_License_MY_FromFile(path))
+        Return MyPasswords.const_Password
+    End Function
+
+    Friend Function NewOptions(Optional ByVal mode As License.TrialMode = License.TrialMode.RegistryRead) As LicenseOptions
+        Dim id = Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
+        Return New LicenseOptions With {.iCode = "T" & id, .ProductName = "Tool " & id,
+                                        .ProductVersion = New Version(1, 0), .TrialMode = mode}
+    End Function
+
+    Friend Function RegValue(ByVal lic As License, ByVal name As String) As String
+        Return New LicenseRegKey(lic, -1).GetValue(name, True)
+    End Function
+
+    Friend Sub SetRegValue(ByVal lic As License, ByVal name As String, ByVal value As String)
+        Call New LicenseRegKey(lic, -1).SetValue(name, value)
+    End Sub
+
+    Friend Function StoredDate(ByVal d As Date) As String
+        Return "#" & Hex(d.ToBinary)
+    End Function
+
+    ''' <summary>
+    ''' Texts of the message boxes closed by the last Drive.
+    ''' </summary>
+    Friend Messages As New List(Of String)
+
+    ''' <summary>
+    ''' Runs action on this thread; each window it opens is handed to answer once it shows, then
+    ''' closed if still open. Message boxes are recorded in Messages and closed. Returns the windows
+    ''' answered.
+    ''' </summary>
+    Friend Function Drive(ByVal action As Action, Optional ByVal answer As Action(Of Form) = Nothing) As List(Of Form)
+        Dim seen As New List(Of Form)
+        Dim failure As Exception = Nothing
+        Messages.Clear()
+        Using timer As New Timer With {.Interval = 150}
+            AddHandler timer.Tick,
+                Sub()
+                    For Each frm In Application.OpenForms.Cast(Of Form)().ToList()
+                        If Not frm.Visible OrElse seen.Contains(frm) Then Continue For
+                        seen.Add(frm)
+                        If frm.GetType().Name = "MessageBoxForm" Then
+                            Messages.Add(frm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm))
+                        ElseIf answer IsNot Nothing Then
+                            Try
+                                answer(frm)
+                            Catch ex As Exception
+                                If failure Is Nothing Then failure = ex
+                            End Try
+                        End If
+                        If frm.Visible Then frm.Close()
+                    Next
+                End Sub
+            timer.Start()
+            action()
+        End Using
+        If failure IsNot Nothing Then Throw New Exception("In a window: " & failure.Message, failure)
+        Return seen
+    End Function
+
+    Friend Sub ClickLink(ByVal label As LinkLabel, ByVal index As Integer)
+        Dim onClicked = GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        onClicked.Invoke(label, {New LinkLabelLinkClickedEventArgs(label.Links(index))})
+    End Sub
+End Module
