@@ -25,6 +25,40 @@ Friend Module TestSupport
         Return MyPasswords.const_Password
     End Function
 
+    ''' <summary>
+    ''' Writes the app list beside the descriptor, encrypted as the vendor publishes it, and names it
+    ''' as the descriptor's AllAppsTxtDownloadLink unless another link is given.
+    ''' </summary>
+    Friend Function WriteAppList(ByVal descriptor As String, ByVal entries As IEnumerable(Of String), Optional ByVal link As String = Nothing) As String
+        Dim list = IO.Path.Combine(IO.Path.GetDirectoryName(descriptor), "apps.txt")
+        XProtocol.CynotiaCrypto.Encrypt2File(String.Join(vbCrLf, entries), "vendor", list)
+        IO.File.AppendAllText(descriptor, vbCrLf & "AllAppsTxtDownloadLink=" & If(link, list))
+        Return list
+    End Function
+
+    ''' <summary>
+    ''' Name, iCode, Trial, SpecCode, WebPage and UpdateVersion of one app-list entry.
+    ''' </summary>
+    Friend Function ListEntry(ByVal options As LicenseOptions, ByVal updateVersion As String) As String
+        Return String.Join(vbTab, {options.ProductName, options.iCode, "30", "", "https://vendor.test/" & options.iCode, updateVersion})
+    End Function
+
+    Friend ReadOnly HelperLog As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "License For Apps.log")
+
+    ''' <summary>
+    ''' How many starts of the helper program recorded text, waiting up to four seconds for the
+    ''' expected count (the whole time when none is expected).
+    ''' </summary>
+    Friend Function HelperStarts(ByVal text As String, ByVal expected As Integer) As Integer
+        Dim count = 0
+        For i = 1 To 20
+            If IO.File.Exists(HelperLog) Then count = IO.File.ReadAllText(HelperLog).Split({text}, StringSplitOptions.None).Length - 1
+            If count >= expected AndAlso expected > 0 Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Return count
+    End Function
+
     Friend Function NewOptions(Optional ByVal mode As License.TrialMode = License.TrialMode.RegistryRead) As LicenseOptions
         Dim id = Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
         Return New LicenseOptions With {.iCode = "T" & id, .ProductName = "Tool " & id,
@@ -54,6 +88,7 @@ Friend Module TestSupport
     ''' answered.
     ''' </summary>
     Friend Function Drive(ByVal action As Action, Optional ByVal answer As Action(Of Form) = Nothing) As List(Of Form)
+        Dim before = Application.OpenForms.Cast(Of Form)().ToList()
         Dim seen As New List(Of Form)
         Dim failure As Exception = Nothing
         Messages.Clear()
@@ -61,7 +96,7 @@ Friend Module TestSupport
             AddHandler timer.Tick,
                 Sub()
                     For Each frm In Application.OpenForms.Cast(Of Form)().ToList()
-                        If Not frm.Visible OrElse seen.Contains(frm) Then Continue For
+                        If Not frm.Visible OrElse seen.Contains(frm) OrElse before.Contains(frm) Then Continue For
                         seen.Add(frm)
                         If frm.GetType().Name = "MessageBoxForm" Then
                             Messages.Add(frm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm))

@@ -53,3 +53,43 @@ Public Class TrialTests
         Assert.Equal("", result)
     End Sub
 End Class
+
+''' <summary>
+''' J3 count-mode trials through the CAD host's model space.
+''' </summary>
+Public Class CountTrialTests
+    <Fact>
+    Public Sub CountTrialHoldsWhileTheModelSpaceIsUnderTheLimit()
+        Dim host As New CadHost.AcadApplication
+        Dim options = NewOptions(License.TrialMode.ModelSpaceCount)
+        options.AcadAppCOM = host
+        Dim lic = License.NewLicense(options, LoadNewVendor())
+        Assert.Same(host.ActiveDocument, lic.ThisDrawing())
+
+        host.ActiveDocument.Modelspace.Count = 699
+        Assert.Equal(MyPasswords.const_Licensed, lic.CheckLicenseOrTrial(True))
+        host.ActiveDocument.Modelspace.Count = 700
+        Assert.Equal("True", lic.CheckLicenseOrTrial(True))
+    End Sub
+
+    <Fact>
+    Public Sub WindowsTellTheObjectLimitAndOpenOverTheHostWindow()
+        Using hostWindow As New Form
+            hostWindow.Show()
+            Dim host As New CadHost.AcadApplication With {.HWND = hostWindow.Handle.ToInt64}
+            Dim options = NewOptions(License.TrialMode.ModelSpaceCount)
+            options.AcadAppCOM = host
+            options.TrialLimit = 50
+            host.ActiveDocument.Modelspace.Count = 60
+            Dim pass = LoadNewVendor()
+            Dim lic = License.NewLicense(options, pass)
+            Dim message = "", status = ""
+
+            Drive(Sub() lic.EnterActivationKey(), Sub(frm) message = CType(frm, frmActivate).lbMessage1.Text)
+            Drive(Sub() License.ActivateApps(pass), Sub(frm) status = CType(frm, frmActivateApps).lvApps.Items(0).SubItems(2).Text)
+
+            Assert.Contains("less than 50 objects", message)
+            Assert.Equal("Trial license. Current drawing exceeds the limit number of objects.", status)
+        End Using
+    End Sub
+End Class
