@@ -150,7 +150,7 @@ Class Connect2Server
 			If data = "" Then
 				Return
 			End If
-			data = XProtocol.CynotiaCrypto.Decrypt(data, "")
+			data = XProtocol.CynotiaCrypto.Decrypt(data, "<STARTER_LICENSES_PASSWORD>")
 			Dim lines() As String = data.Split(New String() {vbCrLf}, StringSplitOptions.None)
 			Dim nowTime As Date = Now
 			Dim l As Long = Long.Parse(lines(0))

@@ -62,6 +62,7 @@ Friend Class Connect2ServerMessenger
         ' After Disconnect the client is Nothing, so a late connect callback is ignored.
         If Not client Is Nothing Then ' if not already connected
             If client.Connected Then
+                mNoServer = False
                 Try
                     ' create and start asyncronous reading.
                     Dim s As NetworkStream = client.GetStream
@@ -86,6 +87,7 @@ Friend Class Connect2ServerMessenger
                     Disconnect()
                 End Try
             Else
+                mNoServer = True
                 Disconnect()
             End If
         End If

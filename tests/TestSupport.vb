@@ -91,25 +91,34 @@ Friend Module TestSupport
         Dim before = Application.OpenForms.Cast(Of Form)().ToList()
         Dim seen As New List(Of Form)
         Dim failure As Exception = Nothing
+        Dim scan As EventHandler = Nothing
         Messages.Clear()
+        scan = Sub()
+                   For Each frm In Application.OpenForms.Cast(Of Form)().ToList()
+                       If Not frm.Visible OrElse seen.Contains(frm) OrElse before.Contains(frm) Then Continue For
+                       seen.Add(frm)
+                       ' The connecting box closes itself once the server answers.
+                       If TypeOf frm Is frmConnecting Then Continue For
+                       If frm.GetType().Name = "MessageBoxForm" Then
+                           Messages.Add(frm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm))
+                       ElseIf answer IsNot Nothing Then
+                           ' A timer does not tick again inside its own handler, so windows that
+                           ' the answer opens are watched by a timer of their own.
+                           Using nested As New Timer With {.Interval = 150}
+                               AddHandler nested.Tick, scan
+                               nested.Start()
+                               Try
+                                   answer(frm)
+                               Catch ex As Exception
+                                   If failure Is Nothing Then failure = ex
+                               End Try
+                           End Using
+                       End If
+                       If frm.Visible Then frm.Close()
+                   Next
+               End Sub
         Using timer As New Timer With {.Interval = 150}
-            AddHandler timer.Tick,
-                Sub()
-                    For Each frm In Application.OpenForms.Cast(Of Form)().ToList()
-                        If Not frm.Visible OrElse seen.Contains(frm) OrElse before.Contains(frm) Then Continue For
-                        seen.Add(frm)
-                        If frm.GetType().Name = "MessageBoxForm" Then
-                            Messages.Add(frm.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(frm))
-                        ElseIf answer IsNot Nothing Then
-                            Try
-                                answer(frm)
-                            Catch ex As Exception
-                                If failure Is Nothing Then failure = ex
-                            End Try
-                        End If
-                        If frm.Visible Then frm.Close()
-                    Next
-                End Sub
+            AddHandler timer.Tick, scan
             timer.Start()
             action()
         End Using
