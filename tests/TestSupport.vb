@@ -117,11 +117,16 @@ Friend Module TestSupport
                        If frm.Visible Then frm.Close()
                    Next
                End Sub
+        ' The library is called from the host's UI thread, whose context brings asynchronous
+        ' completions (such as a download's) back to that thread.
+        Dim previous = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Using timer As New Timer With {.Interval = 150}
             AddHandler timer.Tick, scan
             timer.Start()
             action()
         End Using
+        Threading.SynchronizationContext.SetSynchronizationContext(previous)
         If failure IsNot Nothing Then Throw New Exception("In a window: " & failure.Message, failure)
         Return seen
     End Function
