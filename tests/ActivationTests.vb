@@ -9,6 +9,8 @@ Public Class ActivationTests
         Dim lic = License.NewLicense(options, LoadNewVendor())
         Dim texts As New List(Of String)
         Dim clipboard = ""
+        Dim mailed = WatchOpening("mailto:sales@vendor.test?subject=" & options.ProductName.Replace(" ", "%20") &
+                                  "%20%28request%20for%20single%20license%20activation%20key%29&body=Device%20Code%3A%20" & MyPasswords.ComputerID())
         Dim result = Drive(Sub() lic.EnterActivationKey("Please activate"),
             Sub(form)
                 Dim frm = CType(form, frmActivate)
@@ -22,12 +24,18 @@ Public Class ActivationTests
                 texts.Add(frm.lbDesc.Text)
                 frm.cmdCopy.PerformClick()
                 clipboard = My.Computer.Clipboard.GetText()
+                ClickLink(frm.lbMessage2, 0)
                 frm.cmdCancel.PerformClick()
             End Sub)
 
         Assert.Equal({options.ProductName, "1.0 - 2", MyPasswords.ComputerID(), "Trial - 30 days left", "Please activate",
                       "Invalid Activation Key.", "Trial - 30 days left", "Invalid Activation Key."}, texts)
         Assert.Equal("Please send an Activation Key for " & options.ProductName & " 1.0 - 2. My Device Code: " & MyPasswords.ComputerID(), clipboard)
+        For i = 1 To 20
+            If IO.File.Exists(mailed) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(IO.File.Exists(mailed), String.Join(",", Messages))
         Assert.Equal("20991231a0123456789ABCDEF012345678", RegValue(lic, "z"))
         Assert.Equal(StoredDate(Today), RegValue(lic, "d"))
         Assert.Equal("True", lic.Licensed())

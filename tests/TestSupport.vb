@@ -131,6 +131,21 @@ Friend Module TestSupport
         Return seen
     End Function
 
+    ''' <summary>
+    ''' Mono's shell execute never reaches the desktop's handler on Linux, but it runs a program on
+    ''' PATH named like the target. This puts one there that leaves a file when started, and returns
+    ''' that file's path: it exists once the target has been opened.
+    ''' </summary>
+    Friend Function WatchOpening(ByVal target As String) As String
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "alvirio-open-" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Dim opener = IO.Path.Combine(folder, target)
+        IO.File.WriteAllText(opener, "#!/bin/sh" & vbLf & "touch """ & folder & "/opened""" & vbLf)
+        Process.Start("chmod", "+x """ & opener & """").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", folder & IO.Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+        Return IO.Path.Combine(folder, "opened")
+    End Function
+
     Friend Sub ClickLink(ByVal label As LinkLabel, ByVal index As Integer)
         Dim onClicked = GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         onClicked.Invoke(label, {New LinkLabelLinkClickedEventArgs(label.Links(index))})
