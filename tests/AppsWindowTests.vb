@@ -118,8 +118,10 @@ Public Class AppsWindowTests
         Dim pass = LoadWithoutNotifications(descriptor)
         License.NewLicense(registered, pass)
 
-        Dim cells = Rows(Sub() License.ActivateApps(pass))
+        Dim updateLink As Object = Nothing
+        Dim cells = Rows(Sub() License.ActivateApps(pass), Sub(frm) updateLink = frm.lvApps.Items(0).SubItems(4).Tag)
 
+        Assert.Equal("https://vendor.test/" & registered.iCode, updateLink)
         Assert.Equal({registered.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|▷ Update available",
                       installed.ProductName & "|3.0|Trial license.|Single|▷ Up to date",
                       Reflection.Assembly.GetAssembly(GetType(License)).GetName().Version.ToString}, cells)
@@ -197,9 +199,11 @@ Public Class AppsWindowTests
         License.NewLicense(bundled, pass)
         License.NewLicense(pathless, pass)
         Dim activated As New List(Of String)
+        Dim storeLink As Object = Nothing
 
         Dim cells = Rows(Sub() License.ActivateApps_ShowApp(pass, pathless.ProductName),
             Sub(frm)
+                storeLink = frm.lvApps.Items(0).SubItems(5).Tag
                 frm.lvApps.Items(0).Selected = True
                 frm.cmdOpen.PerformClick()
                 frm.cmdActivate.PerformClick()
@@ -209,6 +213,7 @@ Public Class AppsWindowTests
             Sub(other) activated.Add(CType(other, frmActivate).lbAppName.Text))
 
         Assert.Equal(bundled.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|Not found|▷ Available", cells(0))
+        Assert.Equal("https://apps.autodesk.com/ACD/en/Detail/Index?id=42", storeLink)
         Assert.Equal({pathless.ProductName, bundled.ProductName}, activated)
         Assert.Contains(Messages, Function(m) m.Contains(bundle))
         Assert.Equal("The application path property of the license is empty", Messages.Last)
