@@ -1,4 +1,3 @@
-
 ' Plays the CAD add-on: loads its vendor descriptor, registers one product with a 30-day registry
 ' trial, prints the licence check, then opens the apps window.
 Module Program

@@ -171,12 +171,13 @@ Module MyPasswords
     ''' built-in ones, then links the e-mail and the web page (LinkData "webpage").
     ''' </summary>
     Friend Sub SetLinks(ByVal label As LinkLabel)
+        Dim email = AlviRio_Email, webPage = WebPageFromEmail()
         Dim s = label.Text.Replace("FENROTOR World", AlviRio_Name)
-        s = Regex.Replace(s, "https?://\S+", WebPageFromEmail())
-        label.Text = Regex.Replace(s, "[\w.+-]+@[\w.-]+\w", AlviRio_Email)
+        s = Regex.Replace(s, "https?://\S+", webPage)
+        label.Text = Regex.Replace(s, "[\w.+-]+@[\w.-]+\w", email)
         label.Links.Clear()
-        If label.Text.Contains(AlviRio_Email) Then label.Links.Add(label.Text.IndexOf(AlviRio_Email), AlviRio_Email.Length, AlviRio_Email)
-        If label.Text.Contains(WebPageFromEmail()) Then label.Links.Add(label.Text.IndexOf(WebPageFromEmail()), WebPageFromEmail().Length, "webpage")
+        If label.Text.Contains(email) Then label.Links.Add(label.Text.IndexOf(email), email.Length, email)
+        If label.Text.Contains(webPage) Then label.Links.Add(label.Text.IndexOf(webPage), webPage.Length, "webpage")
     End Sub
 
     Private Function HashText(ByVal s As String) As String
