@@ -31,10 +31,7 @@ Public Class ActivationTests
         Assert.Equal({options.ProductName, "1.0 - 2", MyPasswords.ComputerID(), "Trial - 30 days left", "Please activate",
                       "Invalid Activation Key.", "Trial - 30 days left", "Invalid Activation Key."}, texts)
         Assert.Equal("Please send an Activation Key for " & options.ProductName & " 1.0 - 2. My Device Code: " & MyPasswords.ComputerID(), clipboard)
-        For i = 1 To 20
-            If IO.File.Exists(mailed) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        WaitFor(Function() IO.File.Exists(mailed), 20)
         Assert.True(IO.File.Exists(mailed), String.Join(",", Messages))
         Assert.Equal("20991231a0123456789ABCDEF012345678", RegValue(lic, "z"))
         Assert.Equal(StoredDate(Today), RegValue(lic, "d"))

@@ -15,10 +15,7 @@ Public Class NetworkTests
                                .UseShellExecute = False, .RedirectStandardOutput = True})
         AddHandler server.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then serverLines.Enqueue(e.Data)
         server.BeginOutputReadLine()
-        For i = 1 To 50
-            If serverLines.Contains("listening 57303") Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        WaitFor(Function() serverLines.Contains("listening 57303"), 50)
         AddHandler License.NetworkLicenseChanged, AddressOf OnChanged
         AddHandler License.NetworkLicenseChanged2, AddressOf OnChanged2
     End Sub
@@ -115,10 +112,7 @@ Public Class NetworkTests
 
         lic.Licensed()
         Connect2Server.ActiveConnect2Server.ReturnAllLicenses()
-        For i = 1 To 20
-            If serverLines.Contains("return") Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        WaitFor(Function() serverLines.Contains("return"), 20)
         Assert.Contains("return", serverLines)
         Assert.Contains("All licenses returned to server.", changes)
 

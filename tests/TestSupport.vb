@@ -59,6 +59,17 @@ Friend Module TestSupport
         Return count
     End Function
 
+    ''' <summary>
+    ''' Waits for something another process or thread does, checking every 100 ms, at most tries
+    ''' times.
+    ''' </summary>
+    Friend Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal tries As Integer)
+        For i = 1 To tries
+            If condition() Then Return
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
+
     Friend Function NewOptions(Optional ByVal mode As License.TrialMode = License.TrialMode.RegistryRead) As LicenseOptions
         Dim id = Guid.NewGuid.ToString("N").Substring(0, 8).ToUpper
         Return New LicenseOptions With {.iCode = "T" & id, .ProductName = "Tool " & id,
