@@ -1052,7 +1052,7 @@ RegMode:
         Else
             msgDayleft = " days"
         End If
-        If config.NoNotification Then Return
+        If frmActivateApps_Is_On_Suppress_Notification Then Return
         ShowUpdateDesktopNotification2(license, dayleft & msgDayleft & " left in the trial period of " & license.Name & vbCrLf & "Click here to go to the Activation Window.", True)
 
         config.ExpirationNotificationCount(license.Name) = expirationNotificationCount + 1

@@ -118,7 +118,7 @@ Friend Class frmActivate
 
     Private Sub NewNetworkLiceseComes(ByVal lic As License)
         ' Reference comparison ensures only changes to this form's license are handled.
-        If lic Is mLicense AndAlso mLicense.IsNetworkLicense Then
+        If lic Is mLicense AndAlso mLicense.IsNetworkLicense AndAlso (mLicense.NetworkStatus = License.ServerStatus.LicenseOK OrElse mLicense.NetworkStatus = License.ServerStatus.OldLicenseOK) Then
             ' The handler acts only when raised off the UI thread. Exceptions from Invoke are
             ' swallowed.
             If lbMessage4.InvokeRequired Then

@@ -80,6 +80,7 @@ Friend Class frmActivateApps
         If bFound Then
             MinimumSize = New Size(300, MinimumSize.Height)
             Size = MinimumSize
+            StartPosition = FormStartPosition.Manual
             Location = New Point(x * 300, y * Height)
         End If
     End Sub

@@ -138,10 +138,11 @@ Public Class AppsWindowTests
         Dim pass = LoadWithoutNotifications(descriptor)
         License.NewLicense(outdated, pass)
         License.NewLicense(current, pass)
-        Dim unfiltered = 0
+        Dim unfiltered = 0, optionsAlpha = 0
 
         Dim cells = Rows(Sub() License.ActivateApps_ShowUpdateOnly(pass),
                          Sub(frm)
+                             optionsAlpha = CType(frm.pbUpdate.Image, Bitmap).GetPixel(8, 8).A
                              frm.ShowUpdateAvailableOnlyToolStripMenuItem.PerformClick()
                              unfiltered = frm.lvApps.Items.Count
                              frm.UpdateNotificationToolStripMenuItem.PerformClick()
@@ -150,6 +151,8 @@ Public Class AppsWindowTests
         Assert.Equal(outdated.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|▷ Update available", cells(0))
         Assert.Equal(2, cells.Count)
         Assert.Equal(2, unfiltered)
+        ' The picture that opens the options menu must be seen.
+        Assert.Equal(255, optionsAlpha)
         LicenseConfig.GetConfig().pReadSettings(True)
         Assert.False(LicenseConfig.GetConfig().NoNotification1)
     End Sub

@@ -48,6 +48,12 @@ Public Class NetworkTests
                 frm.txtServer.Text = "127.0.0.1"
                 frm.cbPortNumber.Text = port
                 frm.cmdOK.PerformClick()
+                ' A later status change, raised from a worker thread as Connect2Server raises it.
+                Dim raise As New Threading.Thread(Sub() License.networkLicenseChangedRaise(Nothing, lic))
+                raise.Start()
+                While raise.IsAlive
+                    Application.DoEvents()
+                End While
                 texts(1) = frm.lbStatus.Text
                 texts(2) = frm.lbMessage4.Text
             End Sub)

@@ -43,18 +43,24 @@ Public Class NotificationTests
         lic.TrialOK()
         Assert.Equal(1, HelperStarts(started, 1))
         lic.TrialOK()
-        config.NoNotification = True
+        License.TemporaryNoNotification = True
         config.LastExpirationNotification(lic.Name) = Now.AddDays(-3)
         Try
             lic.TrialOK()
         Finally
-            config.NoNotification = False
+            License.TemporaryNoNotification = False
         End Try
         Assert.Equal(1, HelperStarts(started, 0))
-        For i = 1 To 3
-            config.LastExpirationNotification(lic.Name) = Now.AddDays(-3)
-            lic.TrialOK()
-        Next
+        ' The saved update-notification option is about update notices, not the trial.
+        config.NoNotification = True
+        Try
+            For i = 1 To 3
+                config.LastExpirationNotification(lic.Name) = Now.AddDays(-3)
+                lic.TrialOK()
+            Next
+        Finally
+            config.NoNotification = False
+        End Try
         Assert.Equal(3, HelperStarts(started, 3))
     End Sub
 End Class

@@ -43,12 +43,12 @@ Public Class QueryAndSettingsTests
         Dim pass = LoadNewVendor()
         License.NewLicense(NewOptions(), pass)
         License.Set99e794706fbe4e8a94c6d81e59b34196(XProtocol.CynotiaCrypto.Encrypt("PC7,User7,8", "any"))
-        Dim title = "", size As Size
+        Dim title = "", bounds As Rectangle
         Try
             Drive(Sub() License.ActivateApps(pass),
                   Sub(frm)
                       title = frm.Text
-                      size = frm.Size
+                      bounds = frm.Bounds
                   End Sub)
         Finally
             Connect2Server.mdebugComputerName = Nothing
@@ -56,8 +56,7 @@ Public Class QueryAndSettingsTests
             Connect2Server.mdebugWindowIndex = 0
         End Try
         Assert.Equal("User7 | PC7 | Test Vendor Apps | 1 apps found", title)
-        ' Window index 8 places it second in the second row of 300-wide windows. Mono centres a
-        ' CenterScreen window after Load, so only the width is checked here.
-        Assert.Equal(300, size.Width)
+        ' Window index 8 places it second in the second row of 300-wide windows.
+        Assert.Equal(New Rectangle(300, bounds.Height, 300, bounds.Height), bounds)
     End Sub
 End Class
