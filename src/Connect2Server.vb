@@ -404,7 +404,12 @@ Class Connect2Server
 				waitForm.mConnect2Server = Me
 				waitForm.CloseAfter = 5000
 				waitLicense = License
-				waitForm.ShowDialog()
+				Dim shownForm As frmConnecting = waitForm
+				shownForm.ShowDialog()
+				' A reply closes the box and clears waitForm; a time-out leaves it set, so it is
+				' cleared here, and the closed modal box is disposed either way.
+				waitForm = Nothing
+				shownForm.Dispose()
 				freezeNotification = False
 				BlueBoxShown()
 				result = license_Check(options.iCode)

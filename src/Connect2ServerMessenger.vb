@@ -75,7 +75,6 @@ Friend Class Connect2ServerMessenger
                     If mPendingMessages.Count > 0 Then
                         For Each pending In mPendingMessages
                             Send(pending)
-                            Exit For
                         Next
                         mPendingMessages.Clear()
                     End If

@@ -153,7 +153,8 @@ Class LicenseManagerApp
 
                         ' In async mode, DownloadCompleted runs from the completion event.
                         ' IsGenerating stays True until MapWithInstalledApps finishes.
-                        client.DownloadFileAsync(New Uri(MyPasswords.AllAppsTxtDownloadLink), mdestfile)
+                        ' The key travels as the user token, so the completion knows whose download finished.
+                        client.DownloadFileAsync(New Uri(MyPasswords.AllAppsTxtDownloadLink), mdestfile, MyPasswords.const_Password)
                     Else
                         client.DownloadFile(New Uri(MyPasswords.AllAppsTxtDownloadLink), mdestfile)
 
@@ -162,9 +163,10 @@ Class LicenseManagerApp
                     Return True
                 Catch ex As Exception
                     ' An empty file is written so that DownloadCompleted still runs. It finds no
-                    ' decrypted text and falls back to the list cached in settings.
+                    ' decrypted text and falls back to the list cached in settings, or else reports
+                    ' the error.
                     File.WriteAllText(mdestfile, "")
-                    DownloadCompleted(Nothing, Nothing)
+                    DownloadCompleted(Nothing, New System.ComponentModel.AsyncCompletedEventArgs(ex, False, Nothing))
                 End Try
                 Return True
 
@@ -207,12 +209,14 @@ Class LicenseManagerApp
 
 		' The download is complete; you can now read the file
         mdestfile = ""
-        ' Goes through the pending files of every key. The last key whose file exists becomes the
-        ' active license before decrypting, so the file is decrypted with its own key.
+        ' Only the finished download's key is looked at: an asynchronous one names it in its user
+        ' token, any other is the active key's. If its file exists, that key becomes the active
+        ' license before decrypting, so the file is decrypted with its own key.
+        Dim finishedKey = If(e Is Nothing OrElse e.UserState Is Nothing, MyPasswords.const_Password, e.UserState)
         For Each kvp As KeyValuePair(Of String, String) In mdestfiles
             Dim Licensemy = kvp.Key
             Dim destfile = kvp.Value
-            If File.Exists(destfile) Then
+            If Licensemy = finishedKey AndAlso File.Exists(destfile) Then
                 mdestfile = destfile
                 MyPasswords.Switch_License_My(Licensemy)
 
@@ -278,7 +282,7 @@ Class LicenseManagerApp
 
 
         Else
-            ' Only an async download supplies e. A synchronous failure leaves no error here.
+            ' A failed download, asynchronous or not, supplies its error in e.
             If e IsNot Nothing AndAlso e.Error IsNot Nothing Then
                 mError = e.Error
             Else

@@ -352,9 +352,10 @@ Friend Class frmActivate
     End Sub
 
     Private Sub frmActivate_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
-        ' The event is Shared, so the handler must be removed or a closed form would stay
+        ' The events outlive the form, so the handlers must be removed or a closed form would stay
         ' subscribed.
         RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        RemoveHandler Connect2Server.ActiveConnect2Server.NewPortFound, AddressOf NewPortFound
     End Sub
 
     Private Sub picLogo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picLogo.Click

@@ -15,11 +15,11 @@ Friend Class frmActivateApps
         Me.picLogo.Image = MyPasswords.Logo
         MyPasswords.SetLinks(lbLogo)
         ' The list is filled once immediately. The handler added below refills it whenever license
-        ' mapping completes.
+        ' mapping completes, until the Closed handler removes it.
         MapDone()
 
         AddHandler Me.lvApps.MouseMove, AddressOf lvApps_MouseMove
-        AddHandler License.MapWithLicenseManagerAppsDone2, AddressOf MapDone
+        AddHandler License.MapWithLicenseManagerAppsDone2, mMapDoneHandler
 
 
         If LicenseManagerApp.IsGenerating Then
@@ -98,6 +98,8 @@ Friend Class frmActivateApps
     End Sub
 
     Dim mMapDoneFromLicense As Boolean
+    ' MapDone takes an optional argument, so only this one delegate can be both added and removed.
+    Dim mMapDoneHandler As New LicenseManagerApp.GenerateDoneEventHandler(AddressOf MapDone)
     Friend Sub MapDone(Optional fromLicenseClass As Boolean = False)
         If fromLicenseClass Then
             mMapDoneFromLicense = True
@@ -662,6 +664,7 @@ Friend Class frmActivateApps
 
     Private Sub frmActivateApps_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        RemoveHandler License.MapWithLicenseManagerAppsDone2, mMapDoneHandler
         Connect2Server.ActiveConnect2Server.freezeNotification = False
         License.frmActivateApps_Is_On_Suppress_Notification = False
     End Sub
@@ -800,6 +803,7 @@ Friend Class frmActivateApps
                 ' Blocks the UI until the helper exits. Only then do the licenses reload their
                 ' elevated state and every row get repainted.
                 .WaitForExit()
+                .Dispose()
 
 
                 For Each licToReInit As License In License.LicenseCollection(MyPasswords.mLicense_MY)

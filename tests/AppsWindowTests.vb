@@ -139,9 +139,11 @@ Public Class AppsWindowTests
         License.NewLicense(outdated, pass)
         License.NewLicense(current, pass)
         Dim unfiltered = 0, optionsAlpha = 0
+        Dim closed As frmActivateApps = Nothing
 
         Dim cells = Rows(Sub() License.ActivateApps_ShowUpdateOnly(pass),
                          Sub(frm)
+                             closed = frm
                              optionsAlpha = CType(frm.pbUpdate.Image, Bitmap).GetPixel(8, 8).A
                              frm.ShowUpdateAvailableOnlyToolStripMenuItem.PerformClick()
                              unfiltered = frm.lvApps.Items.Count
@@ -155,6 +157,11 @@ Public Class AppsWindowTests
         Assert.Equal(255, optionsAlpha)
         LicenseConfig.GetConfig().pReadSettings(True)
         Assert.False(LicenseConfig.GetConfig().NoNotification1)
+        ' A mapping that completes after the window closed leaves the closed window alone.
+        Dim listed = closed.lvApps.Items.Count
+        License.NewLicense(NewOptions(), pass)
+        License.MapWithLicenseManagerApps2()
+        Assert.Equal(listed, closed.lvApps.Items.Count)
     End Sub
 
     <Fact>
@@ -165,6 +172,8 @@ Public Class AppsWindowTests
         WriteAppList(descriptor, {ListEntry(app, "1.0")}, $"http://127.0.0.1:{port}/apps.txt")
         Dim pass = LoadWithoutNotifications(descriptor)
         License.NewLicense(app, pass)
+        LicenseManagerApp.Generate(False, True)
+        Assert.IsType(Of Net.WebException)(LicenseManagerApp.mError)
         Dim retried As List(Of String) = Nothing, fallback As List(Of String) = Nothing
         Dim version = Reflection.Assembly.GetAssembly(GetType(License)).GetName().Version.ToString
 
@@ -183,6 +192,36 @@ Public Class AppsWindowTests
         Assert.Equal({app.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|▷ Up to date", version}, retried)
         Assert.Equal({app.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|▷ Up to date",
                       "Can't download update app information. Click here to try it again"}, fallback)
+    End Sub
+
+    <Fact>
+    Public Sub AFinishedListIsReadWithItsOwnKeyWhileAnotherKeysDownloadRuns()
+        Dim descriptor = NewVendor()
+        Dim app = NewOptions()
+        WriteAppList(descriptor, {ListEntry(app, "1.0")})
+        Dim pass = LoadWithoutNotifications(descriptor)
+        ' Reading this vendor's list once files its key before the other vendor's.
+        LicenseManagerApp.Generate(False, True)
+        ' Another vendor's list comes from a server that takes the request and never answers.
+        Dim silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        silent.Start()
+        LoadWithoutNotifications(NewVendor("AllAppsTxtDownloadLink=http://127.0.0.1:" & CType(silent.LocalEndpoint, Net.IPEndPoint).Port & "/apps.txt"))
+        LicenseManagerApp.Generate(True, True)
+        WaitFor(Function() IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "download*.tmp").Any(), 50)
+
+        License.Load_License_MY_FromFile(descriptor)
+        LicenseManagerApp.Generate(False, True)
+        Dim active = MyPasswords.const_Password
+        Dim names = LicenseManagerApp.mCollection.Select(Function(a) a.Name).ToList()
+        Dim finished = False
+        Dim onDone As LicenseManagerApp.GenerateDoneEventHandler = Sub() finished = True
+        AddHandler LicenseManagerApp.GenerateDone, onDone
+        silent.Stop()
+        WaitFor(Function() finished, 100)
+        RemoveHandler LicenseManagerApp.GenerateDone, onDone
+
+        Assert.Equal(pass, active)
+        Assert.Equal({app.ProductName}, names)
     End Sub
 
     <Fact>

@@ -76,6 +76,22 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub MessagesHeldUntilTheConnectionIsUpAreAllSent()
+        License.Load_License_MY_FromFile(descriptor)
+        Connect2Server.ActiveConnect2Server.ServerAddress = "127.0.0.1"
+        Dim messenger As New Connect2ServerMessenger(Connect2Server.ActiveConnect2Server)
+        messenger.Send("Tool A" & vbCrLf & "HELDA" & vbCrLf & "1.0")
+        messenger.Send("Tool B" & vbCrLf & "HELDB" & vbCrLf & "1.0")
+
+        messenger.Connect("57303")
+        WaitFor(Function() serverLines.Contains("request HELDB"), 50)
+        messenger.Disconnect()
+
+        Assert.Contains("request HELDA", serverLines)
+        Assert.Contains("request HELDB", serverLines)
+    End Sub
+
+    <Fact>
     Public Sub SendRequestWithNothingListeningSaysServerNotFound()
         License.Load_License_MY_FromFile(descriptor)
         Dim lic = License.NewLicense(NewOptions(), MyPasswords.const_Password)
