@@ -61,6 +61,14 @@ Friend Class Connect2ServerMessenger
 
         ' After Disconnect the client is Nothing, so a late connect callback is ignored.
         If Not client Is Nothing Then ' if not already connected
+            ' The connect is ended here, so its resources are released; a failed connect leaves the
+            ' client unconnected and is handled below.
+            If ar IsNot Nothing Then
+                Try
+                    client.EndConnect(ar)
+                Catch ex As Exception
+                End Try
+            End If
             If client.Connected Then
                 mNoServer = False
                 Try
@@ -72,12 +80,15 @@ Friend Class Connect2ServerMessenger
                     Dim buffer(client.ReceiveBufferSize - 1) As Byte
                     s.BeginRead(buffer, 0, buffer.Length, AddressOf callback_Read, buffer)
 
-                    If mPendingMessages.Count > 0 Then
-                        For Each pending In mPendingMessages
-                            Send(pending)
-                        Next
-                        mPendingMessages.Clear()
-                    End If
+                    ' Held under the list's lock, so a Send on another thread waits for the flush.
+                    SyncLock mPendingMessages
+                        If mPendingMessages.Count > 0 Then
+                            For Each pending In mPendingMessages
+                                Send(pending)
+                            Next
+                            mPendingMessages.Clear()
+                        End If
+                    End SyncLock
 
 
                 Catch ex1 As ObjectDisposedException
@@ -241,7 +252,9 @@ NoMessageYet:
             End Try
         Else
             ' save it up until it connected
-            mPendingMessages.Add(TextMsg)
+            SyncLock mPendingMessages
+                mPendingMessages.Add(TextMsg)
+            End SyncLock
         End If
     End Sub
 
