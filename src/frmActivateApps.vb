@@ -109,8 +109,7 @@ Friend Class frmActivateApps
         ' MapDone can be raised from a worker thread when mapping finishes, so it is re-entered on
         ' the UI thread before any control is touched. The flag above is set before this hop.
         If lvApps.InvokeRequired Then
-            Dim d As New LicenseManagerApp.GenerateDoneEventHandler(AddressOf MapDone)
-            lvApps.Invoke(d)
+            lvApps.Invoke(mMapDoneHandler)
             Exit Sub
         End If
 
