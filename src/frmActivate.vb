@@ -93,7 +93,7 @@ Friend Class frmActivate
         cbPortNumber.Text = Connect2Server.ActiveConnect2Server.PortNumber.Substring(Connect2Server.ActiveConnect2Server.PortNumber.Length - 2)
 
         AddHandler Connect2Server.ActiveConnect2Server.NewPortFound, AddressOf NewPortFound
-        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
 
         Dim LicStatus As Boolean = (mLicense.Licensed = MyPasswords.const_Licensed)
         lbStatus.Text = "Trial License."
@@ -116,7 +116,7 @@ Friend Class frmActivate
         End If
     End Sub
 
-    Private Sub NewNetworkLiceseComes(ByVal lic As License)
+    Private Sub NewNetworkLicenseComes(ByVal lic As License)
         ' Reference comparison ensures only changes to this form's license are handled.
         If lic Is mLicense AndAlso mLicense.IsNetworkLicense AndAlso (mLicense.NetworkStatus = License.ServerStatus.LicenseOK OrElse mLicense.NetworkStatus = License.ServerStatus.OldLicenseOK) Then
             ' The handler acts only when raised off the UI thread. Exceptions from Invoke are
@@ -138,7 +138,7 @@ Friend Class frmActivate
             End If
         End If
     End Sub
-    Private Sub NewNetworkLiceseComes2()
+    Private Sub NewNetworkLicenseComes2()
     End Sub
 
     ''' <summary>
@@ -326,7 +326,7 @@ Friend Class frmActivate
 
     End Sub
 
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lbMessage2_Network.LinkClicked
+    Private Sub lbMessage2_Network_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lbMessage2_Network.LinkClicked
         Try
             Dim sysInfo As New ProcessStartInfo
             sysInfo.FileName = "mailto:" & MyPasswords.AlviRio_Email & "?subject=" & mLicense.mOptions.ProductName.Replace(" ", "%20") & "%20%28Inquiry%20about%20network%20license%29&body="
@@ -354,7 +354,7 @@ Friend Class frmActivate
     Private Sub frmActivate_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
         ' The events outlive the form, so the handlers must be removed or a closed form would stay
         ' subscribed.
-        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
         RemoveHandler Connect2Server.ActiveConnect2Server.NewPortFound, AddressOf NewPortFound
     End Sub
 

@@ -40,10 +40,10 @@ Friend Class frmActivateApps
             Me.cmdElevate.Visible = True
         End If
 
-        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
     End Sub
 
-    Private Sub NewNetworkLiceseComes(lic As License)
+    Private Sub NewNetworkLicenseComes(lic As License)
         If lvApps.InvokeRequired Then
             Try
                 Me.lvApps.Invoke(Sub()
@@ -662,7 +662,7 @@ Friend Class frmActivateApps
     End Sub
 
     Private Sub frmActivateApps_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
         RemoveHandler License.MapWithLicenseManagerAppsDone2, mMapDoneHandler
         Connect2Server.ActiveConnect2Server.freezeNotification = False
         License.frmActivateApps_Is_On_Suppress_Notification = False
@@ -749,7 +749,7 @@ Friend Class frmActivateApps
         MyPasswords.LogoClick()
     End Sub
 
-    Private Sub Elevate(sendner As Object, e As EventArgs) Handles cmdElevate.Click
+    Private Sub Elevate(sender As Object, e As EventArgs) Handles cmdElevate.Click
         If License.LicenseCollection(MyPasswords.mLicense_MY).Count = 0 Then
             MessageBoxShow("No app found", Nothing)
             Exit Sub
@@ -850,7 +850,7 @@ Friend Class frmActivateApps
         End Set
     End Property
 
-    Private Sub PictureBox1_Click(sender As Object, e As EventArgs) Handles pbUpdate.Click
+    Private Sub pbUpdate_Click(sender As Object, e As EventArgs) Handles pbUpdate.Click
         Dim config As LicenseConfig = LicenseConfig.GetConfig(Nothing)
         ' The check marks are read from the saved config each time the menu opens, because the
         ' click handler only toggles and saves the setting.
