@@ -318,9 +318,9 @@ Friend Class frmActivateApps
     ''' Returns without doing anything when lvItem is Nothing, which updateLic relies on.
     ''' </summary>
     Private Sub updateLvItem(lvItem As ListViewItem, Lic As License, Optional LApp As LicenseManagerApp = Nothing)
-        Dim bE As Boolean
+        Dim isExtended As Boolean
         If lvItem IsNot Nothing Then
-            Dim p As Integer = 0
+            Dim daysLeft As Integer = 0
 
             Dim lvSubItem1 As ListViewItem.ListViewSubItem
             lvSubItem1 = lvItem.SubItems(2)
@@ -351,21 +351,21 @@ Friend Class frmActivateApps
                         lvSubItem1.Text &= " (Current User)"
                     End If
                 Else
-                    ' bE only changes the wording: it adds "(E)" after the number of days left.
-                    Select Case Lic.TrialOK(p, bE)
+                    ' isExtended only changes the wording: it adds "(E)" after the number of days left.
+                    Select Case Lic.TrialOK(daysLeft, isExtended)
                         Case MyPasswords.const_Licensed
-                            If Lic.mOptions.TrialMode = 0 Then
+                            If Lic.mOptions.TrialMode = License.TrialMode.ModelSpaceCount Then
                                 lvSubItem1.Text = "Trial license."
                             Else
-                                If bE Then
-                                    lvSubItem1.Text = "Trial license. " & p & " day(s) left (E)." 'see also sub License.Licensed() 
+                                If isExtended Then
+                                    lvSubItem1.Text = "Trial license. " & daysLeft & " day(s) left (E)." 'see also sub License.Licensed() 
                                 Else
-                                    lvSubItem1.Text = "Trial license. " & p & " day(s) left."  'see also sub License.Licensed() 
+                                    lvSubItem1.Text = "Trial license. " & daysLeft & " day(s) left."  'see also sub License.Licensed() 
                                 End If
                             End If
 
                         Case Else
-                            If Lic.mOptions.TrialMode = 0 Then
+                            If Lic.mOptions.TrialMode = License.TrialMode.ModelSpaceCount Then
                                 lvSubItem1.Text = "Trial license. Current drawing exceeds the limit number of objects."
                             Else
                                 lvSubItem1.Text = "Trial license expired."
