@@ -19,7 +19,7 @@ Class LicenseManagerApp
     Private Shared mdestfiles As Dictionary(Of String, String) = New Dictionary(Of String, String)
     Private Shared mErrors As Dictionary(Of String, Exception) = New Dictionary(Of String, Exception)
     Private Shared mIsGeneratings As Dictionary(Of String, Boolean) = New Dictionary(Of String, Boolean)
-    Private Shared mLastestDownloadTimes As Dictionary(Of String, Date) = New Dictionary(Of String, Date)
+    Private Shared mLatestDownloadTimes As Dictionary(Of String, Date) = New Dictionary(Of String, Date)
 
     ''' <summary>
     ''' Loads the active key's saved state. Keys never seen get an empty state: no list, no error,
@@ -46,10 +46,10 @@ Class LicenseManagerApp
         Else
             mdestfile = ""
         End If
-        If mLastestDownloadTimes.ContainsKey(MyPasswords.const_Password) Then
-            mLastestDownloadTime1 = mLastestDownloadTimes(MyPasswords.const_Password)
+        If mLatestDownloadTimes.ContainsKey(MyPasswords.const_Password) Then
+            mLatestDownloadTime = mLatestDownloadTimes(MyPasswords.const_Password)
         Else
-            mLastestDownloadTime1 = Nothing
+            mLatestDownloadTime = Nothing
         End If
 
     End Sub
@@ -58,7 +58,7 @@ Class LicenseManagerApp
     ''' Both sides of each link are cleared so that no License or AppBundle keeps pointing at apps
     ''' from a list that is about to be replaced.
     ''' </summary>
-    Public Shared Sub ClearRelationShips()
+    Public Shared Sub ClearRelationships()
 		'clear cross reference
 		For Each lic As License In License.mCollection
 			If lic.mOptions.AssocBundle IsNot Nothing Then
@@ -78,9 +78,9 @@ Class LicenseManagerApp
 		End If
     End Sub
 
-    Private Shared mLastestDownloadTime1  As Date
+    Private Shared mLatestDownloadTime As Date
 
-    Public Shared Sub Generate(Optional RunAsync As Boolean = False, Optional ForceRefesh As Boolean = False)
+    Public Shared Sub Generate(Optional RunAsync As Boolean = False, Optional ForceRefresh As Boolean = False)
 		' Guards against a second run for the active key while a download or parse is still
 		' pending.
 		If IsGenerating Then Exit Sub
@@ -88,7 +88,7 @@ Class LicenseManagerApp
 		If mErrors.Keys.Contains(MyPasswords.const_Password) Then
 			mError = mErrors(MyPasswords.const_Password)
 		End If
-		ClearRelationShips()
+		ClearRelationships()
 		' An empty link means there is no list for this key. An empty collection is published so
 		' that listeners still get GenerateDone.
 		If MyPasswords.AllAppsTxtDownloadLink = "" Then
@@ -104,7 +104,7 @@ Class LicenseManagerApp
         Dim config = LicenseConfig.GetConfig(Nothing)
         ' On the first run the time is the minimum date, so the interval is always exceeded and
         ' the download runs.
-        If Not ForceRefesh AndAlso (Now - mLastestDownloadTime1) < config.AllAppsDownloadMinInterval Then
+        If Not ForceRefresh AndAlso (Now - mLatestDownloadTime) < config.AllAppsDownloadMinInterval Then
             RaiseEvent GenerateDone()
             Return
         End If
@@ -114,8 +114,8 @@ Class LicenseManagerApp
         mErrors(MyPasswords.const_Password) = mError
         ' The time is stamped before the download starts, so a failed attempt also counts towards
         ' the interval.
-        mLastestDownloadTime1 = Now
-		mLastestDownloadTimes(MyPasswords.const_Password) = mLastestDownloadTime1
+        mLatestDownloadTime = Now
+		mLatestDownloadTimes(MyPasswords.const_Password) = mLatestDownloadTime
 		IsGenerating = True
         mIsGeneratings(MyPasswords.const_Password) = IsGenerating
 
@@ -270,10 +270,10 @@ Class LicenseManagerApp
         If decryptedString <> "" Then
             ' Entries are separated by CRLF. A failure in the loop skips the remaining lines, and
             ' entries already added stay in the list.
-            Dim _res = decryptedString.Split(New String() {vbCrLf}, StringSplitOptions.None)
+            Dim lines = decryptedString.Split(New String() {vbCrLf}, StringSplitOptions.None)
 
             Try
-                For Each sItem In _res
+                For Each sItem In lines
                     CreateApp(sItem)
                 Next
             Catch ex As Exception
@@ -300,22 +300,22 @@ Class LicenseManagerApp
     Private Shared Sub CreateApp(textline As String)
         ' Fields are tab-separated: Name, iCode, Trial, SpecCode, WebPage, UpdateVersion. If
         ' fields are missing, the earlier ones are kept and the rest stay Nothing.
-        Dim A = textline.Split(New String() {vbTab}, StringSplitOptions.None)
+        Dim fields = textline.Split(New String() {vbTab}, StringSplitOptions.None)
         Dim LMA As New LicenseManagerApp
         With LMA
             Try
-                .Name = A(0)
+                .Name = fields(0)
             Catch ex As Exception
 
             End Try
             ' Lines with an empty name are skipped, for example a trailing blank line.
             If .Name <> "" Then
                 Try
-                    .iCode = A(1)
-                    .Trial = A(2)
-                    .SpecCode = A(3)
-                    .WebPage = A(4)
-                    .UpdateVersion = A(5)
+                    .iCode = fields(1)
+                    .Trial = fields(2)
+                    .SpecCode = fields(3)
+                    .WebPage = fields(4)
+                    .UpdateVersion = fields(5)
                 Catch ex As Exception
 
                 End Try
@@ -347,16 +347,16 @@ Class LicenseManagerApp
 			' ProductName reports the license version. The others fall through to the bundle or
 			' installed app below.
 			If Me.AssocLicense IsNot Nothing AndAlso Not Me.AssocLicense.IsAutomaticallyCreatedByLicenseExtension Then
-				Dim maxmytest As Double = -1
-				Dim LastmaxmyLicenseManagerApp As LicenseManagerApp = Nothing
+				Dim bestScore As Double = -1
+				Dim bestMatchedApp As LicenseManagerApp = Nothing
 				For Each lma In Me.AssocLicense.mOptions.AssocLicenseManagerApp
-					Dim mytest = CommonStrings.MatchTexts(lma.Name, Me.AssocLicense.mOptions.ProductName, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
-					If mytest > maxmytest Then
-						maxmytest = mytest
-						LastmaxmyLicenseManagerApp = lma
+					Dim score = CommonStrings.MatchTexts(lma.Name, Me.AssocLicense.mOptions.ProductName, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
+					If score > bestScore Then
+						bestScore = score
+						bestMatchedApp = lma
 					End If
 				Next
-				If LastmaxmyLicenseManagerApp Is Me Then
+				If bestMatchedApp Is Me Then
 					Return Me.AssocLicense.mOptions.ProductVersion
 				End If
 			End If
@@ -398,42 +398,41 @@ Class LicenseManagerApp
     ''' of equal scores is not fixed by List.Sort.
     ''' </summary>
     Private Shared Sub MapWithInstalledApps()
-        Dim ok As New List(Of Object)
+        Dim matches As New List(Of Object)
 
         For Each lma In mCollection
             For Each instApp In InstalledApp.mCollection
-                Dim mytest = CommonStrings.MatchTexts(lma.Name, instApp.Name, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
-                If mytest >= 80 Then
-                    ok.Add(New Object() {mytest, lma, instApp})
+                Dim score = CommonStrings.MatchTexts(lma.Name, instApp.Name, False, New String() {MyPasswords.MatchAppsNameShouldOmitThisText})
+                If score >= 80 Then
+                    matches.Add(New Object() {score, lma, instApp})
                 End If
             Next
         Next
 
 
-        ok.Sort(Function(item1, item2)
-                    Dim mytest1 As Double = item1(0)
-                    Dim mytest2 As Double = item2(0)
+        matches.Sort(Function(item1, item2)
+                         Dim score1 As Double = item1(0)
+                         Dim score2 As Double = item2(0)
 
-                    ' Compare mytest1 and mytest2
-                    If mytest1 > mytest2 Then
-                        Return -1
-                    ElseIf mytest1 < mytest2 Then
-                        Return 1
-                    Else
-                        Return 0
-                    End If
-                End Function)
+                         ' Compare score1 and score2
+                         If score1 > score2 Then
+                             Return -1
+                         ElseIf score1 < score2 Then
+                             Return 1
+                         Else
+                             Return 0
+                         End If
+                     End Function)
 
         ' Assign Lma with InstalledApp
 
-        Dim ok2 As New List(Of InstalledApp)
-        For Each item In ok
-            Dim mytest1 As Double = item(0)
+        Dim assignedApps As New List(Of InstalledApp)
+        For Each item In matches
             Dim lma1 As LicenseManagerApp = item(1)
             Dim instApp1 As InstalledApp = item(2)
-            If Not ok2.Contains(instApp1) AndAlso lma1.MatchedInstalledApp Is Nothing Then
+            If Not assignedApps.Contains(instApp1) AndAlso lma1.MatchedInstalledApp Is Nothing Then
                 lma1.MatchedInstalledApp = instApp1
-                ok2.Add(instApp1)
+                assignedApps.Add(instApp1)
             End If
 
         Next
