@@ -41,33 +41,29 @@ Class CynotiaCrypto
         oldCryptoHasBeenUsed = False
         If String.IsNullOrEmpty(plainText) Then Throw New ArgumentNullException("plainText")
         Dim encrData() As Byte
-        Dim linea(), plainBytes() As Byte
+        Dim block(), plainBytes() As Byte
         Dim msLinea As New MemoryStream
         Dim k As Integer
         plainBytes = Encoding.Unicode.GetBytes(plainText)
         msLinea.Write(plainBytes, 0, plainBytes.Length)
         Dim RSA1 As New RSACryptoServiceProvider
-        Dim xx As String
+        Dim key As String
         Try
             k = Int(Rnd() * 20)
             k = k Mod 5
-            xx = CryptoKeys(k * 2)
-            RSA1.FromXmlString(xx)
+            key = CryptoKeys(k * 2)
+            RSA1.FromXmlString(key)
             msLinea.Position = 0
-            Dim i As Integer
-            Dim lengths As New List(Of Integer)
 
             While True
                 Dim count As Integer = Math.Min(80, msLinea.Length - msLinea.Position)
-                ReDim linea(count - 1)
-                If msLinea.Read(linea, 0, count) = 0 Then Exit While
-                encrData = RSA1.Encrypt(linea, True)
+                ReDim block(count - 1)
+                If msLinea.Read(block, 0, count) = 0 Then Exit While
+                encrData = RSA1.Encrypt(block, True)
                 Dim l As Integer = encrData.Length
                 Dim dd As Byte() = BitConverter.GetBytes(l)
                 msEncrypt.Write(dd, 0, dd.Length)
                 msEncrypt.Write(encrData, 0, encrData.Length)
-                i = i + 1
-                lengths.Add(l)
             End While
             RSA1.Dispose()
         Catch ex As Exception
@@ -78,7 +74,7 @@ Class CynotiaCrypto
     Private Shared Function coreDecrypt(msDecrypt As Stream, sharedSecret As String) As String
         Dim i As Integer
         Dim retry As Boolean
-        Dim linea(), allText() As Byte
+        Dim block(), allText() As Byte
         Dim key As String
         oldCryptoHasBeenUsed = False
         Try
@@ -89,15 +85,15 @@ Class CynotiaCrypto
             While True
                 If msDecrypt.Read(dd, 0, dd.Length) = 0 Then Exit While
                 l = BitConverter.ToInt32(dd, 0)
-                ReDim linea(l - 1)
-                If msDecrypt.Read(linea, 0, l) = 0 Then Exit While
+                ReDim block(l - 1)
+                If msDecrypt.Read(block, 0, l) = 0 Then Exit While
                 If rsa Is Nothing Then
                     For i = 1 To CryptoKeys.Length - 1 Step 2
                         key = CryptoKeys(i)
                         Try
                             rsa = New RSACryptoServiceProvider
                             rsa.FromXmlString(key)
-                            allText = rsa.Decrypt(linea, True)
+                            allText = rsa.Decrypt(block, True)
                             retry = True
                             Exit For
                         Catch
@@ -106,7 +102,7 @@ Class CynotiaCrypto
                     Next
                     If retry = False Then Throw New Exception("Invalid text")
                 Else
-                    allText = rsa.Decrypt(linea, True)
+                    allText = rsa.Decrypt(block, True)
                 End If
                 allContent.Write(allText, 0, allText.Length)
             End While
@@ -178,7 +174,7 @@ Class CynotiaCrypto
     ''' <param name="cipherText">The text to decrypt.</param>
     ''' <param name="sharedSecret">A password used to generate a key for decryption.</param>
     Public Shared Function Decrypt(cipherText As String, sharedSecret As String) As String
-        cipherText = moreDeEncrypt(cipherText)
+        cipherText = moreDecrypt(cipherText)
         Return Decrypt0(Convert.FromBase64String(cipherText), sharedSecret)
     End Function
 
@@ -214,7 +210,7 @@ Class CynotiaCrypto
                 Case 190 : strInsertedNumber = "G"
 
                 Case Else
-                    strInsertedNumber = CStr(Hex(byInsertedNumber))
+                    strInsertedNumber = Hex(byInsertedNumber)
                     If strInsertedNumber.Length = 1 Then
                         strInsertedNumber = "0" & strInsertedNumber
                     End If
@@ -226,7 +222,7 @@ Class CynotiaCrypto
         Return strReturn
     End Function
 
-    Private Shared Function moreDeEncrypt(strMesg As String) As String
+    Private Shared Function moreDecrypt(strMesg As String) As String
 
         Dim s As String
 
@@ -394,7 +390,7 @@ Class CynotiaCrypto
 
         ' declare the string used to hold
         ' the decrypted text.
-        Dim prephraseText As [String] = ""
+        Dim plainText As String = ""
         ' declare the RijndaelManaged object
         ' used to decrypt the data.
         Dim rijndael As RijndaelManaged = Nothing
@@ -424,7 +420,7 @@ Class CynotiaCrypto
                 Using csDecrypt As New CryptoStream(msDecrypt, decryptor, CryptoStreamMode.Read)
                     Using srDecrypt As New StreamReader(csDecrypt)
                         ' Read the decrypted text from the decrypting stream.
-                        prephraseText = srDecrypt.ReadToEnd()
+                        plainText = srDecrypt.ReadToEnd()
                     End Using
                 End Using
             End Using
@@ -433,7 +429,7 @@ Class CynotiaCrypto
             If rijndael IsNot Nothing Then rijndael.Clear()
         End Try
 
-        Return prephraseText
+        Return plainText
     End Function
 
 #End Region

@@ -1,7 +1,7 @@
 Namespace XProtocol
 Friend Class XMessage
     Const SOH As Byte = &H1
-    Const EOF As Byte = &H4
+    Const EOT As Byte = &H4
 
     Private _Element As XElement
     Property Element As XElement
@@ -23,14 +23,14 @@ Friend Class XMessage
         Dim count As Integer = data.Count
         If count > 5 AndAlso
                 data(0) = SOH AndAlso
-                data(count - 1) = EOF Then
+                data(count - 1) = EOT Then
 
             Dim l = BitConverter.ToInt32(data.ToArray, 1)
             If l = count - 6 Then
                 'message ok
                 Return True
             Else
-                If l + 6 <= count - 1 AndAlso (data(4 + l + 1) = EOF And data(4 + l + 2) = SOH) Then
+                If l + 6 <= count - 1 AndAlso (data(4 + l + 1) = EOT And data(4 + l + 2) = SOH) Then
                     If fixeddata IsNot Nothing Then fixeddata.AddRange(data.Take(5 + l + 1))
                     If dataleft IsNot Nothing Then
                         dataleft.AddRange(data)
@@ -58,11 +58,11 @@ Friend Class XMessage
 
     Public Function ToByteArray() As Byte()
         Dim resp As New List(Of Byte)
-        Dim fixeddata() As Byte = Text.Encoding.UTF8.GetBytes(Element.ToString)
+        Dim payload() As Byte = Text.Encoding.UTF8.GetBytes(Element.ToString)
         resp.Add(SOH)
-        resp.AddRange(BitConverter.GetBytes(fixeddata.Length))
-        resp.AddRange(fixeddata)
-        resp.Add(EOF)
+        resp.AddRange(BitConverter.GetBytes(payload.Length))
+        resp.AddRange(payload)
+        resp.Add(EOT)
         Return resp.ToArray()
     End Function
 
@@ -113,7 +113,6 @@ Friend Class XMessage
     End Function
 
     Public Shared Function Encrypt(text As String, Optional enckey As KeyValuePair(Of Integer, String) = Nothing, Optional Index As Integer = 0) As XMessage
-        Dim RKO As New Random()
         Dim resp As String
         Dim newID As Integer = CInt(mNextKey + 1)
         mNextKey += 1
