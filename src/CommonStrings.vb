@@ -6,7 +6,7 @@ Friend Class CommonStrings
 
         ' Runs after the equality test, so two Nothing values, or Nothing and "", have already
         ' scored 100.
-        If shortertext Is Nothing = True OrElse longertext Is Nothing = True Then Return 0.0
+        If shortertext Is Nothing OrElse longertext Is Nothing Then Return 0.0
 
 
         If longertext.Length < shortertext.Length Then
@@ -41,7 +41,7 @@ Friend Class CommonStrings
         ' Offset i lets the scan look i characters ahead in the longer text; the best of the eight
         ' passes wins.
         For i As Integer = 0 To 7
-            Dim m As Double = MatchTexts1(shortertext, longertext, i)
+            Dim m As Double = MatchTextsWithOffset(shortertext, longertext, i)
             scores.Add(m)
         Next
 
@@ -53,7 +53,7 @@ Friend Class CommonStrings
     End Function
 
 
-    Private Shared Function MatchTexts1(shortertext As String, longertext As String, offset As Integer) As Double
+    Private Shared Function MatchTextsWithOffset(shortertext As String, longertext As String, offset As Integer) As Double
         Dim shortertextpointer As Integer = 0
         Dim longertextpointer As Integer = 0
         Dim matchedcharacterscount As Integer = 0

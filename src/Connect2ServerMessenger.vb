@@ -127,19 +127,19 @@ Friend Class Connect2ServerMessenger
 
                     ' Then keep scanning received bytes for messages until no complete message is left.
                     Do While True
-                        Dim frstMsg As New List(Of Byte)
+                        Dim firstMsg As New List(Of Byte)
                         Dim secondMsg As New List(Of Byte)
                         ' scan all we've received thus far, trying to see if a complete message is here
-                        If XProtocol.XMessage.IsMessageComplete(received, frstMsg, secondMsg) Then
+                        If XProtocol.XMessage.IsMessageComplete(received, firstMsg, secondMsg) Then
                             Dim msg As XProtocol.XMessage
                             Try
 
                                 ' An empty first part means the whole buffer holds exactly one
                                 ' message.
-                                If frstMsg.Count = 0 Then
+                                If firstMsg.Count = 0 Then
                                     msg = XProtocol.XMessage.FromByteArray(received.ToArray)
                                 Else
-                                    msg = XProtocol.XMessage.FromByteArray(frstMsg.ToArray)
+                                    msg = XProtocol.XMessage.FromByteArray(firstMsg.ToArray)
                                 End If
                             Catch ex As Exception
                                 ' there are extra bytes somewhere

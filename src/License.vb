@@ -1209,10 +1209,10 @@ RegMode:
         For Each line As Object In map
             Dim matchResult As Double = line(0)
             Dim lic As License = line(1)
-            Dim bunlde As AppBundle = line(2)
-            If bunlde.AssocLicense Is Nothing AndAlso lic.mOptions.AssocBundle Is Nothing Then
-                lic.mOptions.AssocBundle = bunlde
-                bunlde.AssocLicense = lic
+            Dim bundle As AppBundle = line(2)
+            If bundle.AssocLicense Is Nothing AndAlso lic.mOptions.AssocBundle Is Nothing Then
+                lic.mOptions.AssocBundle = bundle
+                bundle.AssocLicense = lic
             End If
         Next
         MapLicManAppWithAppBundleThenCreateLic()

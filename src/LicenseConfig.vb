@@ -32,7 +32,7 @@ Public Class LicenseConfig
     Private Sub New()
         pReadSettings()
     End Sub
-#Region "Read & Wriet Application config settings"
+#Region "Read & Write Application config settings"
 
     Private Property config As Configuration = Nothing
 
