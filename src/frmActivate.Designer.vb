@@ -49,7 +49,7 @@ Partial Class frmActivate
         Me.lbDefaultServer = New System.Windows.Forms.Label
         Me.lbPort = New System.Windows.Forms.Label
         Me.lbMessage2_Network = New System.Windows.Forms.LinkLabel
-        Me.Label8 = New System.Windows.Forms.Label
+        Me.lbNetworkNote = New System.Windows.Forms.Label
         Me.lbMessage4 = New System.Windows.Forms.Label
         Me.Label4 = New System.Windows.Forms.Label
         Me.Label6 = New System.Windows.Forms.Label
@@ -285,7 +285,7 @@ Partial Class frmActivate
         Me.TabPage2.Controls.Add(Me.lbDefaultServer)
         Me.TabPage2.Controls.Add(Me.lbPort)
         Me.TabPage2.Controls.Add(Me.lbMessage2_Network)
-        Me.TabPage2.Controls.Add(Me.Label8)
+        Me.TabPage2.Controls.Add(Me.lbNetworkNote)
         Me.TabPage2.Controls.Add(Me.lbMessage4)
         Me.TabPage2.Controls.Add(Me.Label4)
         Me.TabPage2.Controls.Add(Me.Label6)
@@ -334,13 +334,13 @@ Partial Class frmActivate
             "network license."
         Me.lbMessage2_Network.UseCompatibleTextRendering = True
         '
-        'Label8
+        'lbNetworkNote
         '
-        Me.Label8.Location = New System.Drawing.Point(14, 75)
-        Me.Label8.Name = "Label8"
-        Me.Label8.Size = New System.Drawing.Size(473, 55)
-        Me.Label8.TabIndex = 32
-        Me.Label8.Text = "Note: Changing Server Name and Port Number will return all your active licenses. " & _
+        Me.lbNetworkNote.Location = New System.Drawing.Point(14, 75)
+        Me.lbNetworkNote.Name = "lbNetworkNote"
+        Me.lbNetworkNote.Size = New System.Drawing.Size(473, 55)
+        Me.lbNetworkNote.TabIndex = 32
+        Me.lbNetworkNote.Text = "Note: Changing Server Name and Port Number will return all your active licenses. " & _
             "Then, FENROTOR World apps will request  new licenses from the new server."
         '
         'lbMessage4
@@ -457,7 +457,7 @@ Partial Class frmActivate
     Friend WithEvents Label6 As System.Windows.Forms.Label
     Friend WithEvents txtServer As System.Windows.Forms.TextBox
     Friend WithEvents lbMessage4 As System.Windows.Forms.Label
-    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents lbNetworkNote As System.Windows.Forms.Label
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
     Friend WithEvents lbMessage2 As System.Windows.Forms.LinkLabel
     Friend WithEvents lbMessage2_Network As System.Windows.Forms.LinkLabel

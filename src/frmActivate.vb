@@ -58,7 +58,7 @@ Friend Class frmActivate
         MyPasswords.SetLinks(lbMessage2)
         MyPasswords.SetLinks(lbMessage2_Network)
 
-        Label8.Text = Label8.Text.Replace("FENROTOR World", MyPasswords.AlviRio_Name)
+        lbNetworkNote.Text = lbNetworkNote.Text.Replace("FENROTOR World", MyPasswords.AlviRio_Name)
 
 
         txComNumber.Text = MyPasswords.ComputerID
