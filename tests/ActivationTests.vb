@@ -1,5 +1,5 @@
 ''' <summary>
-''' J4 activation window, J5 deactivation and J9 purchased trials.
+''' The activation window, deactivation and purchased trials.
 ''' </summary>
 Public Class ActivationTests
     <Fact>

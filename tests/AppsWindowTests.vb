@@ -1,5 +1,5 @@
 ''' <summary>
-''' J7 apps window: the vendor's app list (http or local file), installed apps, CAD app bundles and
+''' The apps window: the vendor's app list (http or local file), installed apps, CAD app bundles and
 ''' the window's actions.
 ''' </summary>
 Public Class AppsWindowTests

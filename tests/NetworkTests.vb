@@ -1,5 +1,5 @@
 ''' <summary>
-''' J6 network licences against the stand-in licence server on this machine (ports 57301-57310).
+''' Network licences against the stand-in licence server on this machine (ports 57301-57310).
 ''' </summary>
 Public Class NetworkTests
     Implements IDisposable

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J8 notifications through the helper program.
+''' Notifications through the helper program.
 ''' </summary>
 Public Class NotificationTests
     <Fact>

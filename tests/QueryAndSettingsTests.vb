@@ -1,5 +1,5 @@
 ''' <summary>
-''' J10 queries and resets, J11 settings and J12 the debug identity.
+''' Queries and resets, settings and the debug identity.
 ''' </summary>
 Public Class QueryAndSettingsTests
     <Fact>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J3 licence or trial checks, registry-date mode.
+''' Licence or trial checks, registry-date mode.
 ''' </summary>
 Public Class TrialTests
     <Fact>
@@ -55,7 +55,7 @@ Public Class TrialTests
 End Class
 
 ''' <summary>
-''' J3 count-mode trials through the CAD host's model space.
+''' Count-mode trials through the CAD host's model space.
 ''' </summary>
 Public Class CountTrialTests
     <Fact>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1 vendor descriptors and J2 product registration.
+''' Vendor descriptors and product registration.
 ''' </summary>
 Public Class VendorAndRegistrationTests
     <Fact>
