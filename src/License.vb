@@ -118,7 +118,7 @@ Public Class License
     End Sub
 
     Friend Shared Function LicenseCollection(ByVal License_MY As Object) As Collection
-        Dim pass = CStr(MyPasswords.Get_const_Password_WithoutSwitch(License_MY))
+        Dim pass = MyPasswords.Get_const_Password_WithoutSwitch(License_MY)
         If pass Is Nothing Then
             Return Nothing
         End If

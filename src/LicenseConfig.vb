@@ -189,10 +189,10 @@ pCreateNew:
     ''' <summary>
     ''' Per-app key. Spaces become underscores, so "My App" gives "LastN_My_App".
     ''' </summary>
-    Private Function LastN_Varname(appname As String) As Object
+    Private Function LastN_Varname(appname As String) As String
         Return "LastN_" & appname.Replace(" ", "_")
     End Function
-    Private Function NCount_Varname(appname As String) As Object
+    Private Function NCount_Varname(appname As String) As String
         Return "NCount_" & appname.Replace(" ", "_")
     End Function
     ''' <summary>
@@ -226,7 +226,7 @@ pCreateNew:
     ''' <remarks></remarks>
     Friend Property ExpirationNotificationCount(appname As String) As Byte
         Get
-            Dim mvarname As String = CStr(NCount_Varname(appname))
+            Dim mvarname As String = NCount_Varname(appname)
             Try
                 ' A missing value, or one outside 0-255, reads as 0.
                 Return Byte.Parse(Me(mvarname))
@@ -235,7 +235,7 @@ pCreateNew:
             End Try
         End Get
         Set(value As Byte)
-            Dim mvarname As String = CStr(NCount_Varname(appname))
+            Dim mvarname As String = NCount_Varname(appname)
             Me(mvarname) = value.ToString
         End Set
     End Property
@@ -248,7 +248,7 @@ pCreateNew:
     ''' <remarks></remarks>
     Friend Property LastExpirationNotification(appname As String) As Date
         Get
-            Dim mvarname As String = CStr(LastN_Varname(appname))
+            Dim mvarname As String = LastN_Varname(appname)
             Try
                 Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
                 ' Times use hyphens, like "14-05-00", so reading must use the same format. A
@@ -259,7 +259,7 @@ pCreateNew:
             End Try
         End Get
         Set(value As Date)
-            Dim mvarname As String = CStr(LastN_Varname(appname))
+            Dim mvarname As String = LastN_Varname(appname)
             Me(mvarname) = value.ToString("yyyy-MM-dd HH-mm-ss")
         End Set
     End Property
