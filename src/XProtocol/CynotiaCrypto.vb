@@ -112,7 +112,7 @@ Class CynotiaCrypto
             rsa.Dispose()
         Catch ex As Exception
             Try
-                Dim txt As String = coreDecrypt_1(msDecrypt, sharedSecret)
+                Dim txt As String = coreDecrypt_Old(msDecrypt, sharedSecret)
                 oldCryptoHasBeenUsed = True
                 Return txt
             Catch ex1 As Exception
@@ -317,11 +317,11 @@ Class CynotiaCrypto
 
     ''' <summary>
     ''' Encrypt the given string using AES.  The string can be decrypted using 
-    ''' coreDecrypt_1().  The sharedSecret parameters must match.
+    ''' coreDecrypt_Old().  The sharedSecret parameters must match.
     ''' </summary>
     ''' <param name="plainText">The text to encrypt.</param>
     ''' <param name="sharedSecret">A password used to generate a key for encryption.</param>
-    Private Shared Function coreEncrypt_1(plainText As String, sharedSecret As String, msEncrypt As Stream) As Stream
+    Private Shared Function coreEncrypt_Old(plainText As String, sharedSecret As String, msEncrypt As Stream) As Stream
         If (CryptoConfig.AllowOnlyFipsAlgorithms) Then
             encException = New Exception("System.Security.Cryptography.CryptoConfig.AllowOnlyFipsAlgorithms: invalid encryptor")
             Throw encException
@@ -374,11 +374,11 @@ Class CynotiaCrypto
 
     ''' <summary>
     ''' Decrypt the given stream.  Assumes it was encrypted using 
-    ''' coreEncrypt_1(), using an identical sharedSecret.
+    ''' coreEncrypt_Old(), using an identical sharedSecret.
     ''' </summary>
     ''' <param name="msDecrypt">The stream to decrypt.</param>
     ''' <param name="sharedSecret">A password used to generate a key for decryption.</param>
-    Private Shared Function coreDecrypt_1(msDecrypt As Stream, sharedSecret As String) As String
+    Private Shared Function coreDecrypt_Old(msDecrypt As Stream, sharedSecret As String) As String
         If (CryptoConfig.AllowOnlyFipsAlgorithms) Then
             decException = New Exception("System.Security.Cryptography.CryptoConfig.AllowOnlyFipsAlgorithms: invalid decryptor")
             Throw decException
