@@ -227,7 +227,7 @@ NoMessageYet:
     ''' Send a Text Message object
     ''' </summary>
     ''' <param name="TextMsg">Text message to send</param>
-    Public Sub [Send](ByVal TextMsg As String, Optional encKey As KeyValuePair(Of Integer, String) = Nothing)
+    Public Sub Send(ByVal TextMsg As String, Optional encKey As KeyValuePair(Of Integer, String) = Nothing)
 
         ' construct a text message object
         If Connected Then
