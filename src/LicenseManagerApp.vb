@@ -88,10 +88,10 @@ Class LicenseManagerApp
 		If mErrors.Keys.Contains(MyPasswords.const_Password) Then
 			mError = mErrors(MyPasswords.const_Password)
 		End If
-		ClearRelationships()
 		' An empty link means there is no list for this key. An empty collection is published so
 		' that listeners still get GenerateDone.
 		If MyPasswords.AllAppsTxtDownloadLink = "" Then
+			ClearRelationships()
 			mCollection = New List(Of LicenseManagerApp)
 			mCollections(MyPasswords.const_Password) = mCollection
 
@@ -120,6 +120,7 @@ Class LicenseManagerApp
         mIsGeneratings(MyPasswords.const_Password) = IsGenerating
 
  
+		ClearRelationships()
 		mCollection = New List(Of LicenseManagerApp)
 		mCollections(MyPasswords.const_Password) = mCollection
 

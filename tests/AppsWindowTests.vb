@@ -131,6 +131,28 @@ Public Class AppsWindowTests
     End Sub
 
     <Fact>
+    Public Sub RegisteredAppsAreListedOnceWhenAnInstalledAppGetsItsLicenceAsTheWindowOpens()
+        Dim descriptor = NewVendor()
+        Dim roof = NewOptions(), stair = NewOptions(), grid = NewOptions()
+        WriteAppList(descriptor, {ListEntry(roof, "1.0"), ListEntry(stair, ""), ListEntry(grid, "0.9")})
+        InstallApp(grid.ProductName, "0.9", "/opt/grid")
+        ' Update notifications stay on (the default), so the installed app's new licence asks for the
+        ' list again while the window maps the registered ones.
+        License.Load_License_MY_FromFile(descriptor)
+        Dim pass = MyPasswords.const_Password
+        License.NewLicense(roof, pass)
+        License.NewLicense(stair, pass)
+
+        Dim cells = Rows(Sub() License.ActivateApps(pass))
+
+        Assert.Equal({grid.ProductName & "|0.9|Trial license.|Single|▷ Up to date",
+                      roof.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|▷ Up to date",
+                      stair.ProductName & "|1.0|Trial license. 30 day(s) left.|Single|▷ Unknown"}.OrderBy(Function(r) r),
+                     cells.Take(3).OrderBy(Function(r) r))
+        Assert.Equal(4, cells.Count)
+    End Sub
+
+    <Fact>
     Public Sub UpdateOnlyFilterAndNotificationOptionAreSaved()
         Dim descriptor = NewVendor()
         Dim outdated = NewOptions(), current = NewOptions()
